@@ -106,7 +106,7 @@ Namespace EditorInput
         Private Function Pick(handle As String) As Entity
             Dim number As Integer
             If Not Integer.TryParse(handle, number) OrElse number < 1 OrElse number > db.Objects.Count Then Return Nothing
-            Dim entity = TryCast(db.Objects(number - 1), Entity)
+            Dim entity = TryCast(db.GetObject(New ObjectId(number)), Entity)
             Return If(entity Is Nothing OrElse entity.IsErased, Nothing, entity)
         End Function
 
