@@ -97,7 +97,7 @@ Namespace EditorInput
         End Sub
 
         ' Writes the message and reads the answer: Nothing at the end of input.
-        Private Shared Function Ask(message As String) As String
+        Friend Shared Function Ask(message As String) As String
             Console.Write(message & " ")
             Return Console.ReadLine()?.Trim()
         End Function

@@ -19,8 +19,7 @@ Public Module Program
         ' A plug-in command runs on one instance of its class per drawing.
         Dim instances As New Dictionary(Of Type, Object)
         Do
-            Console.Write(vbLf & "Command: ")
-            Dim name = Console.ReadLine()?.Trim()
+            Dim name = Editor.Ask(vbLf & "Command:")
             If name Is Nothing Then Exit Do
             Dim method As MethodInfo = Nothing
             Select Case name.ToUpperInvariant()
@@ -47,9 +46,8 @@ Public Module Program
         Dim corners As New List(Of Point3d)
         For Each message In {"Specify first corner:", "Specify other corner:"}
             Do
-                Console.Write(message & " ")
-                Dim answer = Console.ReadLine()
-                If String.IsNullOrWhiteSpace(answer) Then Return
+                Dim answer = Editor.Ask(message)
+                If String.IsNullOrEmpty(answer) Then Return
                 Dim parts = answer.Split(","c)
                 Dim values(2) As Double
                 If parts.Length = 3 AndAlso Enumerable.Range(0, 3).All(Function(i) Double.TryParse(parts(i), NumberStyles.Float, CultureInfo.InvariantCulture, values(i))) Then
